@@ -121,7 +121,7 @@ Public Class OrmDb
 
         Select Case Me.SelctedSQLDialect
             Case SqlDialect.SQLServer
-                Return (IIf(IsNumeric(valore), fCnLng(valore), Interaction.IIf(desc, "-9223372036854775807", "9223372036854775807")) + "," + valore) & Interaction.IIf(desc, "DESC", "")
+                Return (IIf(IsNumeric(valore), fCnLng(valore), Interaction.IIf(desc, "-9223372036854775807", "9223372036854775807")) + "," + valore) & Interaction.IIf(desc, " DESC", "")
 
             Case SqlDialect.Access
                 Return valore
@@ -170,16 +170,16 @@ Public Class OrmDb
 
     Public Function fPad(ByVal campo As String, ByVal lunghezza As Integer, Optional ByVal right As Boolean = False) As String
         If right = True Then
-            campo = Concat(campo, "".PadRight(lunghezza, "0"))
+            campo = Concat(campo, "'" & "".PadRight(lunghezza, "0") & "'")
         Else
-            campo = Concat("".PadRight(lunghezza, "0"), campo)
+            campo = Concat("'" & "".PadRight(lunghezza, "0") & "'", campo)
         End If
 
         Select Case Me.SelctedSQLDialect
             Case SqlDialect.SQLServer
-                Return " RIGHT(" & campo & "," & lunghezza.ToString() & ")"
+                Return If(right, " LEFT(", " RIGHT(") & campo & "," & lunghezza.ToString() & ")"
             Case SqlDialect.Access
-                Return " RIGHT(" & campo & "," & lunghezza.ToString() & ")"
+                Return If(right, " LEFT(", " RIGHT(") & campo & "," & lunghezza.ToString() & ")"
             Case Else
                 Throw New NotImplementedException
         End Select
