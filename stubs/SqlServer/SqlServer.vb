@@ -155,8 +155,14 @@ Friend Class TdsSession
             Dim n = Math.Min(_packetSize - 8, payload.Length - pos)
             Dim last = pos + n >= payload.Length
             Dim length = n + 8
-            stream.Write(New Byte() {&H4, If(last, 1, 0), CByte(length >> 8), CByte(length And &HFF), 0, 0, CByte(packetId), 0}, 0, 8)
-            stream.Write(payload, pos, n)
+            Dim packet(length - 1) As Byte
+            packet(0) = &H4
+            packet(1) = If(last, 1, 0)
+            packet(2) = CByte(length >> 8)
+            packet(3) = CByte(length And &HFF)
+            packet(6) = CByte(packetId)
+            Array.Copy(payload, pos, packet, 8, n)
+            stream.Write(packet, 0, length)
             pos += n
             packetId = (packetId + 1) Mod 256
             If last Then Exit Do
