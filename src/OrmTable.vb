@@ -66,8 +66,8 @@ Public MustInherit Class OrmTable
             e.Connection = Me.Connection
             e.Transaction = Me.Transaction
             For Each KeyConstraint In ks
-               Dim sourceP As PropertyInfo = Me.GetType().GetProperties().Where(Function(x As PropertyInfo) x.GetCustomAttributes(GetType(OrmColumnDefinitionAttribute), True).Count > 0 AndAlso x.GetCustomAttributes(GetType(OrmColumnDefinitionAttribute), True).First().Name = KeyConstraint.LocalKey).First()
-               Dim destinationP As PropertyInfo = e.GetType().GetProperties().Where(Function(x As PropertyInfo) x.GetCustomAttributes(GetType(OrmColumnDefinitionAttribute), True).Count > 0 AndAlso x.GetCustomAttributes(GetType(OrmColumnDefinitionAttribute), True).First().Name = KeyConstraint.ForeignKey).First()
+               Dim sourceP As PropertyInfo = Me.GetPropertyByDatabaseName(KeyConstraint.LocalKey)
+               Dim destinationP As PropertyInfo = e.GetPropertyByDatabaseName(KeyConstraint.ForeignKey)
                SetPropertyValue(e, destinationP, sourceP.GetValue(Me, Nothing))
             Next
             e.SaveChanges(True)
