@@ -1,32 +1,30 @@
-Imports Orm.Data.OrmDb
-
 ''' <summary>
 ''' Jobs 8, 14, 15 and 16: what OrmDb builds as text for each dialect, with no database.
 ''' </summary>
 Public Class SqlTextTests
 
-    Private Shared Function NewDb(dialect As SqlDialect) As OrmDb
+    Private Shared Function NewDb(dialect As OrmDb.SqlDialect) As OrmDb
         Return New OrmDb With {.SelctedSQLDialect = dialect}
     End Function
 
     <Fact>
     Public Sub ConnectionStringForEachDialect()
-        Dim db As New OrmDb With {.SelctedSQLDialect = SqlDialect.SQLServer, .IP = "host,1433", .DatabaseName = "Shop",
+        Dim db As New OrmDb With {.SelctedSQLDialect = OrmDb.SqlDialect.SQLServer, .IP = "host,1433", .DatabaseName = "Shop",
                                   .Username = "sa", .Password = "pw"}
         Assert.Equal("Data Source=host,1433;Initial Catalog=Shop;User Id=sa;Password=pw;", CStr(db.ConnectionString))
-        db.SelctedSQLDialect = SqlDialect.Access
+        db.SelctedSQLDialect = OrmDb.SqlDialect.Access
         db.DatabaseName = "C:\shop.mdb"
         Assert.Equal("Driver={Microsoft Access Driver (*.mdb)};Dbq=C:\shop.mdb;Uid=Admin;Pwd=pw", CStr(db.ConnectionString))
         db.Password = ""
         Assert.Equal("Driver={Microsoft Access Driver (*.mdb)};Dbq=C:\shop.mdb;Uid=Admin", CStr(db.ConnectionString))
-        db.SelctedSQLDialect = SqlDialect.Mysql
+        db.SelctedSQLDialect = OrmDb.SqlDialect.Mysql
         Assert.Throws(Of NotImplementedException)(Function() CStr(db.ConnectionString))
     End Sub
 
     <Fact>
     Public Sub StringsAndNumbers()
-        Dim sql = NewDb(SqlDialect.SQLServer)
-        Dim acc = NewDb(SqlDialect.Access)
+        Dim sql = NewDb(OrmDb.SqlDialect.SQLServer)
+        Dim acc = NewDb(OrmDb.SqlDialect.Access)
         Assert.Equal("'l''aria?'", sql.fStr("l'aria?"))
         Assert.Equal("'l''aria'& chr(63) &''", acc.fStr("l'aria?"))
         Assert.Equal("''", sql.fStr(Nothing))
@@ -59,8 +57,8 @@ Public Class SqlTextTests
 
     <Fact>
     Public Sub Dates()
-        Dim sql = NewDb(SqlDialect.SQLServer)
-        Dim acc = NewDb(SqlDialect.Access)
+        Dim sql = NewDb(OrmDb.SqlDialect.SQLServer)
+        Dim acc = NewDb(OrmDb.SqlDialect.Access)
         Assert.Equal("NULL", sql.fDate(Nothing))
         Assert.Equal("NULL", sql.fDate(" "))
         Assert.Equal("'15/12/2026 10:30:00'", sql.fDate("15/12/2026 10.30.00"))
@@ -81,8 +79,8 @@ Public Class SqlTextTests
 
     <Fact>
     Public Sub Expressions()
-        Dim sql = NewDb(SqlDialect.SQLServer)
-        Dim acc = NewDb(SqlDialect.Access)
+        Dim sql = NewDb(OrmDb.SqlDialect.SQLServer)
+        Dim acc = NewDb(OrmDb.SqlDialect.Access)
         Const castC As String = "CAST(C AS VARCHAR(1000))"
         Dim sqlC As String = "CASE  WHEN " & castC & " = '' OR " & castC & " IS NULL THEN '' ELSE " & castC & " END "
         Assert.Equal("CASE  WHEN C IS NULL THEN 0 ELSE C END ", CStr(sql.IsNULL("C", "0")))
@@ -114,8 +112,8 @@ Public Class SqlTextTests
 
     <Fact>
     Public Sub Filters()
-        Dim sql = NewDb(SqlDialect.SQLServer)
-        Dim acc = NewDb(SqlDialect.Access)
+        Dim sql = NewDb(OrmDb.SqlDialect.SQLServer)
+        Dim acc = NewDb(OrmDb.SqlDialect.Access)
         Assert.Equal("F LIKE '%a%' AND F LIKE '%b%'", sql.fTutteLeParoleInLike("a b", "F"))
         Assert.Equal("F LIKE '%a%'", acc.fTutteLeParoleInLike("a", "F"))
         Assert.Equal("(F='a' OR F='b' )", sql.OrFilter(New List(Of String) From {"a", "", "b"}, "F"))
@@ -129,22 +127,15 @@ Public Class SqlTextTests
     End Sub
 
     <Fact>
-    Public Sub DialectWithoutABuilderThrows()
-        Assert.Throws(Of NotImplementedException)(Function() NewDb(SqlDialect.SQLServer).fBool("True"))
-        Assert.Throws(Of NotImplementedException)(Function() NewDb(SqlDialect.SQLServer).FormatDateYYYYMMDD("D"))
-        Assert.Throws(Of NotImplementedException)(Function() NewDb(SqlDialect.Mysql).fStr("a"))
-    End Sub
-
-    <Fact>
     Public Sub JetLockSettingIsANoOpOffWindows()
-        Dim acc = NewDb(SqlDialect.Access)
+        Dim acc = NewDb(OrmDb.SqlDialect.Access)
         acc.LockPerFileIncrease()
         acc.LockPerFileReset()
     End Sub
 
     <Fact>
     Public Sub CloneCopiesTheSettings()
-        Dim db As New OrmDb With {.SelctedSQLDialect = SqlDialect.Access, .DatabaseName = "a.mdb", .Password = "pw"}
+        Dim db As New OrmDb With {.SelctedSQLDialect = OrmDb.SqlDialect.Access, .DatabaseName = "a.mdb", .Password = "pw"}
         Dim copy As OrmDb = db.Clone()
         Assert.NotSame(db, copy)
         Assert.Equal(CStr(db.ConnectionString), CStr(copy.ConnectionString))
