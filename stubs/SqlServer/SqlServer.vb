@@ -118,8 +118,8 @@ Friend Class TdsSession
                             Send(stream, ErrorReply("TDS message type " & type & " is not supported by the stand-in"))
                     End Select
                 Loop
-            Catch ex As IOException
-                ' The client went away.
+            Catch ex As Exception
+                ' The client went away, or sent what the stand-in does not read: the connection ends.
             End Try
         End Using
     End Sub
@@ -244,7 +244,7 @@ Friend Class TdsSession
                 End Using
             End Using
             Return ms.ToArray()
-        Catch ex As Exception When TypeOf ex Is SqliteException OrElse TypeOf ex Is FormatException OrElse TypeOf ex Is InvalidCastException
+        Catch ex As Exception
             Return ErrorReply(ex.Message)
         End Try
     End Function

@@ -32,9 +32,9 @@ Public Class DatabaseTests
 
     Private Shared ReadOnly Server As New Lazy(Of SqlServer.TdsServer)(
         Function()
-            Dim file = IO.Path.Combine(IO.Path.GetTempPath(), "ormdata-tests-" & Guid.NewGuid().ToString("N") & ".db")
-            AddHandler AppDomain.CurrentDomain.ProcessExit, Sub() IO.File.Delete(file)
-            Dim s As New SqlServer.TdsServer(0, file)
+            Dim folder = IO.Directory.CreateTempSubdirectory("ormdata-tests").FullName
+            AddHandler AppDomain.CurrentDomain.ProcessExit, Sub() IO.Directory.Delete(folder, True)
+            Dim s As New SqlServer.TdsServer(0, IO.Path.Combine(folder, "tests.db"))
             s.Start()
             Return s
         End Function)
