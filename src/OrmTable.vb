@@ -41,6 +41,7 @@ Public MustInherit Class OrmTable
          If Not localTransaction Then  'Se la transazione è ambiente dell'utente non viene toccata
             Transaction.Commit()
          End If
+         Me.EntityFromDatabase = True
       Catch ex
          If Not localTransaction Then  'Se la transazione è ambiente dell'utente non viene toccata
             Transaction.Rollback()
@@ -192,43 +193,46 @@ Public MustInherit Class OrmTable
       If Connection Is Nothing Then
          Connection = Db.GetNewConnection()
       End If
-      Dim sql As String = " SELECT "
-      Dim whereCond As String = " WHERE "
-      Dim el As IEnumerable(Of PropertyInfo) = item.GetType.GetProperties.Where(Function(x As PropertyInfo) (x.GetCustomAttributes(GetType(OrmColumnDefinitionAttribute), True).Length > 0) AndAlso (x.GetCustomAttributes(GetType(OrmColumnDefinitionAttribute), True).First().PrimaryKey))
-      If el.Count = 0 Then Throw New Exception("Non esistono chiavi primarie per estrarre l'oggetto dal database")
-      For Each p As PropertyInfo In el
-         Dim clDef As Object = p.GetCustomAttributes(GetType(OrmColumnDefinitionAttribute), True).First()
-         Dim val As Object = p.GetValue(item, Nothing)
-         whereCond &= GetDbColName(clDef, p) & "=" & SqlDatabaseFormatComp(val, GetDbColType(clDef, p)) & " AND "
-      Next
-      whereCond = whereCond.Substring(0, whereCond.Length - 4)
-      el = Me.GetType.GetProperties.Where(Function(x As PropertyInfo) x.GetCustomAttributes(GetType(OrmColumnDefinitionAttribute), True).Length > 0)
-      For Each p As PropertyInfo In el
-         Dim clDef As Object = p.GetCustomAttributes(GetType(OrmColumnDefinitionAttribute), True).First()
-         sql &= GetDbColName(clDef, p) & ","
-      Next
-      sql = sql.Substring(0, sql.Length - 1)
-      Dim tabl As Object = Me.GetType().GetCustomAttributes(GetType(OrmTableDefinitionAttribute), True).First()
-      Dim dt As DataTable = Nothing
-      Db.ExecQry(sql & " FROM " & GetDbTablName(tabl, Me.GetType) & " " & whereCond, dt, Connection, Transaction)
-      If dt.Rows.Count = 0 Then
-         Throw New Exception("Entità non presente nel database")
-      Else
+      Try
+         Dim sql As String = " SELECT "
+         Dim whereCond As String = " WHERE "
+         Dim el As IEnumerable(Of PropertyInfo) = item.GetType.GetProperties.Where(Function(x As PropertyInfo) (x.GetCustomAttributes(GetType(OrmColumnDefinitionAttribute), True).Length > 0) AndAlso (x.GetCustomAttributes(GetType(OrmColumnDefinitionAttribute), True).First().PrimaryKey))
+         If el.Count = 0 Then Throw New Exception("Non esistono chiavi primarie per estrarre l'oggetto dal database")
          For Each p As PropertyInfo In el
             Dim clDef As Object = p.GetCustomAttributes(GetType(OrmColumnDefinitionAttribute), True).First()
-            sql &= clDef.Name & ","
-            SetPropertyValue(Me, p, dt(0)(GetDbColName(clDef, p)))
+            Dim val As Object = p.GetValue(item, Nothing)
+            whereCond &= GetDbColName(clDef, p) & "=" & SqlDatabaseFormatComp(val, GetDbColType(clDef, p)) & " AND "
          Next
-      End If
+         whereCond = whereCond.Substring(0, whereCond.Length - 4)
+         el = Me.GetType.GetProperties.Where(Function(x As PropertyInfo) x.GetCustomAttributes(GetType(OrmColumnDefinitionAttribute), True).Length > 0)
+         For Each p As PropertyInfo In el
+            Dim clDef As Object = p.GetCustomAttributes(GetType(OrmColumnDefinitionAttribute), True).First()
+            sql &= GetDbColName(clDef, p) & ","
+         Next
+         sql = sql.Substring(0, sql.Length - 1)
+         Dim tabl As Object = Me.GetType().GetCustomAttributes(GetType(OrmTableDefinitionAttribute), True).First()
+         Dim dt As DataTable = Nothing
+         Db.ExecQry(sql & " FROM " & GetDbTablName(tabl, Me.GetType) & " " & whereCond, dt, Connection, Transaction)
+         If dt.Rows.Count = 0 Then
+            Throw New Exception("Entità non presente nel database")
+         Else
+            For Each p As PropertyInfo In el
+               Dim clDef As Object = p.GetCustomAttributes(GetType(OrmColumnDefinitionAttribute), True).First()
+               sql &= clDef.Name & ","
+               SetPropertyValue(Me, p, dt(0)(GetDbColName(clDef, p)))
+            Next
+         End If
 
-      If includeRelatedEntities Then
-         GetFromDatabaseRelatedEntities()
-      End If
-      Me.RelatedEntitiesLoaded = includeRelatedEntities
-      If Not localConnection Then  'Se la connessione al database è ambiente dell'utente non viene toccata
-         Connection.Close()
-         Connection = Nothing
-      End If
+         If includeRelatedEntities Then
+            GetFromDatabaseRelatedEntities()
+         End If
+         Me.RelatedEntitiesLoaded = includeRelatedEntities
+      Finally
+         If Not localConnection Then  'Se la connessione al database è ambiente dell'utente non viene toccata
+            Connection.Close()
+            Connection = Nothing
+         End If
+      End Try
       Me.EntityFromDatabase = True
 
    End Sub
@@ -282,33 +286,37 @@ Public MustInherit Class OrmTable
       If Connection Is Nothing Then
          Connection = Db.GetNewConnection()
       End If
-      If cascade Then
-         For Each p As PropertyInfo In Me.GetType().GetProperties().Where(Function(x As PropertyInfo) x.GetCustomAttributes(GetType(OrmForeignKeyAttribute), True).Length > 0)
-            For Each e In p.GetValue(Me, Nothing)
-               e.Connection = Me.Connection
-               e.Delete(cascade)
+      Try
+         If cascade Then
+            For Each p As PropertyInfo In Me.GetType().GetProperties().Where(Function(x As PropertyInfo) x.GetCustomAttributes(GetType(OrmForeignKeyAttribute), True).Length > 0)
+               For Each e In p.GetValue(Me, Nothing)
+                  e.Connection = Me.Connection
+                  e.Transaction = Me.Transaction
+                  e.Delete(cascade)
+               Next
             Next
-         Next
-      End If
-      Dim whereCond As String = ""
-      Dim tabl As OrmTableDefinitionAttribute = Me.GetType().GetCustomAttributes(GetType(OrmTableDefinitionAttribute), True).First()
-      For Each p As PropertyInfo In Me.GetType.GetProperties.Where(Function(x As PropertyInfo) x.GetCustomAttributes(GetType(OrmColumnDefinitionAttribute), True).Length > 0)
-         Dim clDef As Object = p.GetCustomAttributes(GetType(OrmColumnDefinitionAttribute), True).First()
-         Dim val As Object = p.GetValue(Me, Nothing)
-         If clDef.PrimaryKey Then
-            If val Is Nothing Then
-               Throw New Exception("Chiave primaria per il campo " & clDef.Name & " del tipo " & Me.GetType().ToString() & " non specificata per l'aggiornamento")
-            End If
-            whereCond &= GetDbColName(clDef, p) & "=" & SqlDatabaseFormatComp(val, GetDbColType(clDef, p)) & " AND "
          End If
-      Next
-      If whereCond = "" Then Throw New Exception("Nessuna chiave primaria specificata per l'eliminazione del tipo " & Me.GetType().ToString())
-      whereCond = whereCond.Substring(0, whereCond.Length - 4)
-      Me.Db.ExecQry("DELETE FROM " & GetDbTablName(tabl, Me.GetType()) & " WHERE " & whereCond, Me.Connection, Me.Transaction)
-      If Not localConnection Then  'Se la connessione al database è ambiente dell'utente non viene toccata
-         Connection.Close()
-         Connection = Nothing
-      End If
+         Dim whereCond As String = ""
+         Dim tabl As OrmTableDefinitionAttribute = Me.GetType().GetCustomAttributes(GetType(OrmTableDefinitionAttribute), True).First()
+         For Each p As PropertyInfo In Me.GetType.GetProperties.Where(Function(x As PropertyInfo) x.GetCustomAttributes(GetType(OrmColumnDefinitionAttribute), True).Length > 0)
+            Dim clDef As Object = p.GetCustomAttributes(GetType(OrmColumnDefinitionAttribute), True).First()
+            Dim val As Object = p.GetValue(Me, Nothing)
+            If clDef.PrimaryKey Then
+               If val Is Nothing Then
+                  Throw New Exception("Chiave primaria per il campo " & clDef.Name & " del tipo " & Me.GetType().ToString() & " non specificata per l'aggiornamento")
+               End If
+               whereCond &= GetDbColName(clDef, p) & "=" & SqlDatabaseFormatComp(val, GetDbColType(clDef, p)) & " AND "
+            End If
+         Next
+         If whereCond = "" Then Throw New Exception("Nessuna chiave primaria specificata per l'eliminazione del tipo " & Me.GetType().ToString())
+         whereCond = whereCond.Substring(0, whereCond.Length - 4)
+         Me.Db.ExecQry("DELETE FROM " & GetDbTablName(tabl, Me.GetType()) & " WHERE " & whereCond, Me.Connection, Me.Transaction)
+      Finally
+         If Not localConnection Then  'Se la connessione al database è ambiente dell'utente non viene toccata
+            Connection.Close()
+            Connection = Nothing
+         End If
+      End Try
    End Sub
 
    Public Function GetDbTablName(tabl As OrmTableDefinitionAttribute, t As Type) As String

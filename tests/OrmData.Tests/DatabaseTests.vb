@@ -92,6 +92,10 @@ Public Class DatabaseTests
         Assert.Equal({1, 2}, p.Children.Select(Function(c) c.ChildID.Value))
         Assert.Equal(2, Count("Child"))
         Assert.Equal("(2)", db.JoinCode("Child", "ParentID", "", False))
+        p.Children(0).Label = "saved again"
+        p.SaveChanges(True)
+        Assert.Equal(2, Count("Child"))
+        Assert.Equal("saved again", Load(2).Children(0).Label)
     End Sub
 
     <Fact>
@@ -114,8 +118,10 @@ Public Class DatabaseTests
         Assert.True(p.EntityFromDatabase AndAlso p.RelatedEntitiesLoaded)
         Assert.Equal({"x", "y"}, p.Children.Select(Function(c) c.Label))
         Assert.True(p.Children.All(Function(c) c.EntityFromDatabase AndAlso c.ParentID = 1))
-        Dim ex = Assert.Throws(Of Exception)(Sub() Load(99))
+        Dim missing As New Parent(db) With {.ID = 99}
+        Dim ex = Assert.Throws(Of Exception)(Sub() missing.GetFromDatabase(missing))
         Assert.Equal("Entità non presente nel database", ex.Message)
+        Assert.Null(missing.Connection)
     End Sub
 
     <Fact>
@@ -125,6 +131,14 @@ Public Class DatabaseTests
         Load(1).Delete(True)
         Assert.Equal("(2)", db.JoinCode("Parent", "ID", "", False))
         Assert.Equal("(2)", db.JoinCode("Child", "ParentID", "", False))
+        Dim p = Load(2)
+        Using conn = db.GetNewConnection()
+            p.Connection = conn
+            p.Transaction = conn.BeginTransaction()
+            p.Delete(True)
+            p.Transaction.Commit()
+        End Using
+        Assert.Equal(0, Count("Parent") + Count("Child"))
     End Sub
 
     <Fact>
