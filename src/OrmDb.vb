@@ -54,27 +54,29 @@ Public Class OrmDb
     Function GetSchema(ByVal tipoOggetto As String, ByVal nomeCampoFiltrare As String, ByVal valoreCampoFiltrare As String) As DataTable
         Select Case Me.SelctedSQLDialect
             Case SqlDialect.Access
-                Dim conn As New System.Data.Odbc.OdbcConnection(Me.ConnectionString)
-                conn.Open()
-                Dim schema As DataTable = conn.GetSchema(tipoOggetto)
-                If nomeCampoFiltrare = "" Then Return schema
-                Dim dv = New DataView(schema) With {
-                    .RowFilter = (nomeCampoFiltrare + "=" + valoreCampoFiltrare)
-                }
-                Return dv.ToTable
+                Using conn As New System.Data.Odbc.OdbcConnection(Me.ConnectionString)
+                    conn.Open()
+                    Dim schema As DataTable = conn.GetSchema(tipoOggetto)
+                    If nomeCampoFiltrare = "" Then Return schema
+                    Dim dv = New DataView(schema) With {
+                        .RowFilter = (nomeCampoFiltrare + "=" + valoreCampoFiltrare)
+                    }
+                    Return dv.ToTable
+                End Using
             Case SqlDialect.Mysql
                 Throw New NotImplementedException
             Case SqlDialect.Oracle
                 Throw New NotImplementedException
             Case SqlDialect.SQLServer
-                Dim conn As New System.Data.SqlClient.SqlConnection(Me.ConnectionString)
-                conn.Open()
-                Dim schema As DataTable = conn.GetSchema(tipoOggetto)
-                If nomeCampoFiltrare = "" Then Return schema
-                Dim dv = New DataView(schema) With {
-                    .RowFilter = (nomeCampoFiltrare + "=" + valoreCampoFiltrare)
-                }
-                Return dv.ToTable
+                Using conn As New System.Data.SqlClient.SqlConnection(Me.ConnectionString)
+                    conn.Open()
+                    Dim schema As DataTable = conn.GetSchema(tipoOggetto)
+                    If nomeCampoFiltrare = "" Then Return schema
+                    Dim dv = New DataView(schema) With {
+                        .RowFilter = (nomeCampoFiltrare + "=" + valoreCampoFiltrare)
+                    }
+                    Return dv.ToTable
+                End Using
             Case Else
                 Throw New NotImplementedException
         End Select
@@ -468,12 +470,13 @@ Public Class OrmDb
                 End Using
 
             Case SqlDialect.SQLServer
-                Dim conn As New System.Data.SqlClient.SqlConnection(Me.ConnectionString)
-                conn.Open()
-                Dim command As System.Data.SqlClient.SqlCommand = New System.Data.SqlClient.SqlCommand(sql, conn)
-                command.CommandTimeout = MAX_TIMEOUT_SQL
-                command.ExecuteNonQuery()
-                conn.Close()
+                Using conn As New System.Data.SqlClient.SqlConnection(Me.ConnectionString)
+                    conn.Open()
+                    Dim command As System.Data.SqlClient.SqlCommand = New System.Data.SqlClient.SqlCommand(sql, conn)
+                    command.CommandTimeout = MAX_TIMEOUT_SQL
+                    command.ExecuteNonQuery()
+                    conn.Close()
+                End Using
             Case SqlDialect.Mysql
 
             Case SqlDialect.Oracle
@@ -520,12 +523,13 @@ Public Class OrmDb
                 End If
             Case SqlDialect.SQLServer
                 If connessioneUtilizzare Is Nothing Then 'esegue una query senza transazione
-                    Dim conn As New System.Data.SqlClient.SqlConnection(Me.ConnectionString)
-                    conn.Open()
-                    Dim da As New System.Data.SqlClient.SqlDataAdapter(sql, conn)
-                    da.SelectCommand.CommandTimeout = MAX_TIMEOUT_SQL
-                    da.Fill(tbl)
-                    conn.Close()
+                    Using conn As New System.Data.SqlClient.SqlConnection(Me.ConnectionString)
+                        conn.Open()
+                        Dim da As New System.Data.SqlClient.SqlDataAdapter(sql, conn)
+                        da.SelectCommand.CommandTimeout = MAX_TIMEOUT_SQL
+                        da.Fill(tbl)
+                        conn.Close()
+                    End Using
                 Else 'eseguo una query in modalità transazione
                     Dim da As New System.Data.SqlClient.SqlDataAdapter(sql, connessioneUtilizzare)
                     da.SelectCommand.Transaction = transazioneUtilizzare
@@ -828,11 +832,12 @@ Public Class OrmDb
             Case SqlDialect.Access
                 If connessioneUtilizzare Is Nothing Then
                     ' esegue una query senza transazione
-                    Dim conn As New System.Data.Odbc.OdbcConnection(Me.ConnectionString)
-                    conn.Open()
-                    Dim da As New System.Data.Odbc.OdbcDataAdapter(sql, conn)
-                    da.FillSchema(tbl, SchemaType.Source)
-                    conn.Close()
+                    Using conn As New System.Data.Odbc.OdbcConnection(Me.ConnectionString)
+                        conn.Open()
+                        Dim da As New System.Data.Odbc.OdbcDataAdapter(sql, conn)
+                        da.FillSchema(tbl, SchemaType.Source)
+                        conn.Close()
+                    End Using
                 Else
                     ' eseguo una query in modalità transazione
                     Dim da As New System.Data.Odbc.OdbcDataAdapter(sql, connessioneUtilizzare)
@@ -841,11 +846,12 @@ Public Class OrmDb
 
                 End If
             Case SqlDialect.SQLServer
-                Dim conn As New System.Data.SqlClient.SqlConnection(Me.ConnectionString)
-                conn.Open()
-                Dim da As New System.Data.SqlClient.SqlDataAdapter(sql, conn)
-                da.Fill(tbl)
-                conn.Close()
+                Using conn As New System.Data.SqlClient.SqlConnection(Me.ConnectionString)
+                    conn.Open()
+                    Dim da As New System.Data.SqlClient.SqlDataAdapter(sql, conn)
+                    da.Fill(tbl)
+                    conn.Close()
+                End Using
             Case Else
                 Throw New NotImplementedException("ExecQeySchema non implementato")
         End Select
@@ -882,8 +888,9 @@ Public Class OrmDb
             Case SqlDialect.Access
                 Try
                     'cambia il valore del registro
-                    Dim key = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(ACCESS_PATH_MAX_LOCKS_PER_FILE)
-                    key.SetValue(ACCESS_OPTION_MaxLocksPerFile, ACCESS_OPTION_MaxLocksPerFileCheangedValue)
+                    Using key = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(ACCESS_PATH_MAX_LOCKS_PER_FILE)
+                        key.SetValue(ACCESS_OPTION_MaxLocksPerFile, ACCESS_OPTION_MaxLocksPerFileCheangedValue)
+                    End Using
                 Catch ex As Exception
 
                 End Try
@@ -895,8 +902,9 @@ Public Class OrmDb
         Select Case SelctedSQLDialect
             Case SqlDialect.Access
                 Try
-                    Dim key = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(ACCESS_PATH_MAX_LOCKS_PER_FILE)
-                    key.SetValue(ACCESS_OPTION_MaxLocksPerFile, ACCESS_OPTION_MaxLocksPerFileDefaultValue)
+                    Using key = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(ACCESS_PATH_MAX_LOCKS_PER_FILE)
+                        key.SetValue(ACCESS_OPTION_MaxLocksPerFile, ACCESS_OPTION_MaxLocksPerFileDefaultValue)
+                    End Using
                 Catch ex As Exception
 
                 End Try

@@ -234,6 +234,9 @@ Public Class DatabaseTests
         Assert.Equal({"Child", "Parent", "Vals"}, db.SchemaDB().Rows.Cast(Of DataRow).Select(Function(r) CStr(r("TABLE_NAME"))))
         Dim one = db.GetSchema("Tables", "TABLE_NAME", "'Child'")
         Assert.Equal("BASE TABLE", CStr(one.Rows.Cast(Of DataRow).Single()("TABLE_TYPE")))
+        For i = 1 To 100
+            db.GetSchema("Tables", "", "")
+        Next
     End Sub
 
     <Fact>
