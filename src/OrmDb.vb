@@ -137,7 +137,7 @@ Public Class OrmDb
 
         Select Case Me.SelctedSQLDialect
             Case SqlDialect.SQLServer
-                Return " REPLACE(CAST(" & campo & " AS DECIMAL(12,2)),',',',') "
+                Return " REPLACE(CAST(" & campo & " AS DECIMAL(12,2)),'.',',') "
             Case SqlDialect.Access
                 Return " FORMAT (" & campo & ", '##0.00')"
             Case Else
@@ -150,7 +150,7 @@ Public Class OrmDb
 
         Select Case Me.SelctedSQLDialect
             Case SqlDialect.SQLServer
-                Return " REPLACE(CAST(CAST(" & campo & " AS DECIMAL(12," & numDecimali & "))/" & Math.Pow(10, numDecimali) & " AS DECIMAL(12," & numDecimali & ")),',',',')"
+                Return " REPLACE(CAST(CAST(" & campo & " AS DECIMAL(12," & numDecimali & "))/" & Math.Pow(10, numDecimali) & " AS DECIMAL(12," & numDecimali & ")),'.',',')"
             Case Else
                 Throw New NotImplementedException
         End Select
