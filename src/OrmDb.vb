@@ -842,14 +842,14 @@ Public Class OrmDb
                     ' eseguo una query in modalità transazione
                     Dim da As New System.Data.Odbc.OdbcDataAdapter(sql, connessioneUtilizzare)
                     da.SelectCommand.Transaction = transazioneUtilizzare
-                    da.Fill(tbl)
+                    da.FillSchema(tbl, SchemaType.Source)
 
                 End If
             Case SqlDialect.SQLServer
                 Using conn As New System.Data.SqlClient.SqlConnection(Me.ConnectionString)
                     conn.Open()
                     Dim da As New System.Data.SqlClient.SqlDataAdapter(sql, conn)
-                    da.Fill(tbl)
+                    da.FillSchema(tbl, SchemaType.Source)
                     conn.Close()
                 End Using
             Case Else

@@ -225,6 +225,9 @@ Friend Class TdsSession
     Private Function Run(sql As String, parameters As IEnumerable(Of KeyValuePair(Of String, Object))) As Byte()
         Dim ms As New MemoryStream()
         Dim w As New BinaryWriter(ms)
+        ' A schema-only read (FillSchema) wraps its query in SET FMTONLY ON ... OFF: answer it with the columns alone.
+        Dim schemaOnly = Regex.IsMatch(sql, "SET FMTONLY ON", RegexOptions.IgnoreCase)
+        sql = Regex.Replace(sql, "SET (FMTONLY|NO_BROWSETABLE) (ON|OFF);?", "", RegexOptions.IgnoreCase)
         Try
             Using cmd = _db.CreateCommand()
                 cmd.CommandText = Regex.Replace(sql, "INFORMATION_SCHEMA\.TABLES", TablesView, RegexOptions.IgnoreCase)
@@ -235,7 +238,7 @@ Friend Class TdsSession
                 End If
                 Using reader = cmd.ExecuteReader()
                     Do
-                        If reader.FieldCount > 0 Then WriteResult(w, reader)
+                        If reader.FieldCount > 0 Then WriteResult(w, reader, schemaOnly)
                     Loop While reader.NextResult()
                     Dim verb = Regex.Match(sql, "^\s*(\w+)").Groups(1).Value.ToUpperInvariant()
                     Dim command As UShort = If(verb = "INSERT", &HC3US, If(verb = "DELETE", &HC4US, If(verb = "UPDATE", &HC5US, 0US)))
@@ -250,7 +253,7 @@ Friend Class TdsSession
     End Function
 
     ''' <summary>COLMETADATA, the rows and a DONE; types follow the declared column type, or the values of an expression.</summary>
-    Private Shared Sub WriteResult(w As BinaryWriter, reader As SqliteDataReader)
+    Private Shared Sub WriteResult(w As BinaryWriter, reader As SqliteDataReader, schemaOnly As Boolean)
         Dim count = reader.FieldCount
         Dim schema = reader.GetSchemaTable()
         Dim declared(count - 1) As String
@@ -259,7 +262,7 @@ Friend Class TdsSession
             declared(i) = If(IsDBNull(baseName) OrElse CStr(baseName) = "", Nothing, reader.GetDataTypeName(i).ToUpperInvariant())
         Next
         Dim rows As New List(Of Object())
-        While reader.Read()
+        While Not schemaOnly AndAlso reader.Read()
             Dim values(count - 1) As Object
             reader.GetValues(values)
             rows.Add(values)
