@@ -1,7 +1,4 @@
 Imports System.Reflection
-Imports Orm.Data.OrmColumnDefinitionAttribute
-Imports Orm.Data.OrmTableDefinitionAttribute
-Imports Orm.Data.OrmForeignKeyAttribute
 
 Public MustInherit Class OrmTable
 
@@ -20,9 +17,8 @@ Public MustInherit Class OrmTable
    Public Property RelatedEntitiesLoaded As Boolean = False
 
    Public Sub SaveChanges(Optional includeRelatedEntities As Boolean = False)
-      Dim localConnection As Boolean = Connection IsNot Nothing
-      Dim localTransaction As Boolean = Transaction IsNot Nothing
-      Dim ex As Exception = Nothing
+      Dim userConnection As Boolean = Connection IsNot Nothing
+      Dim userTransaction As Boolean = Transaction IsNot Nothing
       If Connection Is Nothing Then
          Connection = Db.GetNewConnection()
       End If
@@ -38,20 +34,20 @@ Public MustInherit Class OrmTable
          If includeRelatedEntities Then
             SaveChangesRelatedEntities()
          End If
-         If Not localTransaction Then  'Se la transazione è ambiente dell'utente non viene toccata
+         If Not userTransaction Then  'Se la transazione è ambiente dell'utente non viene toccata
             Transaction.Commit()
          End If
          Me.EntityFromDatabase = True
-      Catch ex
-         If Not localTransaction Then  'Se la transazione è ambiente dell'utente non viene toccata
+      Catch ex As Exception
+         If Not userTransaction Then  'Se la transazione è ambiente dell'utente non viene toccata
             Transaction.Rollback()
          End If
          Throw ex
       Finally
-         If Not localTransaction Then  'Se la transazione è ambiente dell'utente non viene toccata
+         If Not userTransaction Then  'Se la transazione è ambiente dell'utente non viene toccata
             Transaction = Nothing
          End If
-         If Not localConnection Then  'Se la connessione al database è ambiente dell'utente non viene toccata
+         If Not userConnection Then  'Se la connessione al database è ambiente dell'utente non viene toccata
             Connection.Close()
             Connection = Nothing
          End If
@@ -62,7 +58,7 @@ Public MustInherit Class OrmTable
    Private Sub SaveChangesRelatedEntities()
       For Each p As PropertyInfo In Me.GetType().GetProperties().Where(Function(x As PropertyInfo) x.GetCustomAttributes(GetType(OrmForeignKeyAttribute), True).Length > 0)
          Dim ks As OrmForeignKeyAttribute() = p.GetCustomAttributes(GetType(OrmForeignKeyAttribute), True)
-         For Each e As OrmTable In CType(p.GetValue(Me, Nothing), System.Collections.IEnumerable)
+         For Each e As OrmTable In p.GetValue(Me, Nothing)
             e.Db = Me.Db
             e.Connection = Me.Connection
             e.Transaction = Me.Transaction
@@ -82,7 +78,7 @@ Public MustInherit Class OrmTable
          Case GetType(DateTime), GetType(Nullable(Of DateTime))
             Return Db.fDate(If(val Is Nothing, Nothing, val.ToString()))
          Case GetType(String)
-            Return Db.fStr(CType(val, String))
+            Return Db.fStr(val)
          Case GetType(Integer), GetType(Nullable(Of Integer))
             Return Db.fNum(val)
          Case GetType(Long), GetType(Nullable(Of Long))
@@ -101,7 +97,7 @@ Public MustInherit Class OrmTable
          Case GetType(DateTime), GetType(Nullable(Of DateTime))
             Return Db.fDateCmp(If(val Is Nothing, Nothing, val.ToString()))
          Case GetType(String)
-            Return Db.fStr(CType(val, String))
+            Return Db.fStr(val)
          Case GetType(Integer), GetType(Nullable(Of Integer))
             Return Db.fNum(val)
          Case GetType(Long), GetType(Nullable(Of Long))
@@ -180,16 +176,16 @@ Public MustInherit Class OrmTable
 
    Public Function GetPropertyByDatabaseName(dbName As String) As PropertyInfo
       Return Me.GetType().GetProperties.Where(Function(x As PropertyInfo)
-                                                 Return (x.GetCustomAttributes(GetType(OrmColumnDefinitionAttribute), True).Length > 0) AndAlso (GetDbColName(CType(x.GetCustomAttributes(GetType(OrmColumnDefinitionAttribute), True).First(), OrmColumnDefinitionAttribute), x) = dbName)
+                                                 Return (x.GetCustomAttributes(GetType(OrmColumnDefinitionAttribute), True).Length > 0) AndAlso (GetDbColName(x.GetCustomAttributes(GetType(OrmColumnDefinitionAttribute), True).First(), x) = dbName)
                                               End Function).First()
    End Function
 
    Public Function GetColumnDefinitionByDatabaseName(dbName As String) As OrmColumnDefinitionAttribute
-      Return CType(Me.GetPropertyByDatabaseName(dbName).GetCustomAttributes(GetType(OrmColumnDefinitionAttribute), True).First(), OrmColumnDefinitionAttribute)
+      Return Me.GetPropertyByDatabaseName(dbName).GetCustomAttributes(GetType(OrmColumnDefinitionAttribute), True).First()
    End Function
 
    Public Sub GetFromDatabase(item As OrmTable, Optional includeRelatedEntities As Boolean = False)
-      Dim localConnection As Boolean = Connection IsNot Nothing
+      Dim userConnection As Boolean = Connection IsNot Nothing
       If Connection Is Nothing Then
          Connection = Db.GetNewConnection()
       End If
@@ -228,7 +224,7 @@ Public MustInherit Class OrmTable
          End If
          Me.RelatedEntitiesLoaded = includeRelatedEntities
       Finally
-         If Not localConnection Then  'Se la connessione al database è ambiente dell'utente non viene toccata
+         If Not userConnection Then  'Se la connessione al database è ambiente dell'utente non viene toccata
             Connection.Close()
             Connection = Nothing
          End If
@@ -282,7 +278,7 @@ Public MustInherit Class OrmTable
    End Sub
 
    Public Sub Delete(Optional cascade As Boolean = False)
-      Dim localConnection As Boolean = Connection IsNot Nothing
+      Dim userConnection As Boolean = Connection IsNot Nothing
       If Connection Is Nothing Then
          Connection = Db.GetNewConnection()
       End If
@@ -312,7 +308,7 @@ Public MustInherit Class OrmTable
          whereCond = whereCond.Substring(0, whereCond.Length - 4)
          Me.Db.ExecQry("DELETE FROM " & GetDbTablName(tabl, Me.GetType()) & " WHERE " & whereCond, Me.Connection, Me.Transaction)
       Finally
-         If Not localConnection Then  'Se la connessione al database è ambiente dell'utente non viene toccata
+         If Not userConnection Then  'Se la connessione al database è ambiente dell'utente non viene toccata
             Connection.Close()
             Connection = Nothing
          End If
