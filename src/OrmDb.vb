@@ -1,8 +1,3 @@
-Imports System
-Imports System.Xml.Serialization
-Imports System.ComponentModel
-
-
 Public Class OrmDb
 
     Implements ICloneable
@@ -586,7 +581,7 @@ Public Class OrmDb
 
         For Each row As System.Data.DataRow In tbl.Rows
             If flStr Then
-                out += fStr(CStr(row(0))) + ","
+                out += fStr(row(0)) + ","
             Else
                 out &= row(0) & ","
             End If
@@ -805,7 +800,6 @@ Public Class OrmDb
         Select Case Me.SelctedSQLDialect
             Case SqlDialect.Access
                 Dim conn As New System.Data.Odbc.OdbcConnection(Me.ConnectionString)
-                schema = New DataTable
                 conn.Open()
                 schema = conn.GetSchema("Tables")
                 Dim dv As New DataView(schema, "TABLE_TYPE = 'TABLE'", "", DataViewRowState.CurrentRows)
@@ -814,10 +808,9 @@ Public Class OrmDb
                 Return dv.ToTable()
             Case SqlDialect.SQLServer
                 Dim conn As New System.Data.SqlClient.SqlConnection(Me.ConnectionString)
-                Dim schema1 As New DataTable
                 conn.Open()
-                schema1 = conn.GetSchema("tables")
-                Dim dv As New DataView(schema1, "TABLE_TYPE = 'BASE TABLE'", "", DataViewRowState.CurrentRows)
+                schema = conn.GetSchema("tables")
+                Dim dv As New DataView(schema, "TABLE_TYPE = 'BASE TABLE'", "", DataViewRowState.CurrentRows)
                 conn.Close()
                 dv.Sort = "TABLE_NAME"
                 Return dv.ToTable()
