@@ -26,7 +26,7 @@ Public Class TestBoolean
 End Class
 
 ''' <summary>
-''' Jobs 2 to 13 through OrmDb and OrmTable, on the SQL Server stand-in started in this process.
+''' Saving, loading, updating and deleting through OrmDb and OrmTable, on the SQL Server stand-in started in this process.
 ''' </summary>
 Public Class DatabaseTests
 

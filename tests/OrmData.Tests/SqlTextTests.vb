@@ -1,5 +1,5 @@
 ''' <summary>
-''' Jobs 8, 14, 15 and 16: what OrmDb builds as text for each dialect, with no database.
+''' What OrmDb builds as text for each dialect, with no database.
 ''' </summary>
 Public Class SqlTextTests
 
